@@ -20,7 +20,7 @@ Partial Public Class KHData
 	End Enum
 #End Region
 #Region "Private Enums"
-	Private Enum KHErrorCodes
+	Friend Enum KHErrorCodes
 		NoSamOnExePath = 1
 		NoSamOnConsoleExePath = 2
 		NoConsole = 3

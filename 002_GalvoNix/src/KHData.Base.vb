@@ -1,0 +1,48 @@
+Partial Public Class KHData
+    Implements IDisposable
+
+    Private mnKHError As KHErrorCodes
+    Private moConnectionInfo As ConnectionInfo
+
+    Public Sub New(ByVal oConnectionInfo As ConnectionInfo)
+        moConnectionInfo = oConnectionInfo
+        msConnectionString = oConnectionInfo.ConnectionString
+        msDBType = oConnectionInfo.DBType
+        moExceptionList = New List(Of Exception)
+        moIsolationLevel = IsolationLevel.ReadCommitted
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        CloseConnection()
+    End Sub
+
+    Private Sub SetKHError(ByVal nError As KHErrorCodes, Optional ByVal sError As String = "")
+        mnKHError = nError
+        msError = sError
+    End Sub
+
+    Private Sub ClearKHError()
+        mnKHError = 0
+        msError = ""
+    End Sub
+
+    ''' <summary>
+    ''' Writes a failure to the database's error log.
+    ''' </summary>
+    Private Sub LogError(ByVal oException As Exception, ByVal sText As String)
+        Dim oMessage As New OleDb.OleDbParameter("message", OleDb.OleDbType.VarChar, 4000)
+        oMessage.Value = oException.Message
+        Dim oText As New OleDb.OleDbParameter("text", OleDb.OleDbType.VarChar, 4000)
+        oText.Value = sText
+        ExecuteNonQuery("spInsertErrorLog", New OleDb.OleDbParameter() {oMessage, oText})
+    End Sub
+
+    ''' <summary>
+    ''' The parameters' names and values as text, for the error log.
+    ''' </summary>
+    Private Function ListParameters(ByVal parameters() As OleDb.OleDbParameter) As String
+        If parameters Is Nothing Then Return ""
+        Return String.Join(", ", parameters.Select(Function(p) p.ParameterName & "=" & Convert.ToString(p.Value)))
+    End Function
+
+End Class
