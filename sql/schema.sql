@@ -1,0 +1,46 @@
+-- The MariaDB tables and procedures that KHData and LogonHandler call.
+CREATE TABLE IF NOT EXISTS Settings (CK VARCHAR(100) NOT NULL);
+
+CREATE TABLE IF NOT EXISTS Handlers (
+  HandlerCode VARCHAR(10) NOT NULL PRIMARY KEY,
+  Password VARCHAR(200) NOT NULL DEFAULT '',
+  Active VARCHAR(200) NOT NULL DEFAULT '',
+  Supervisor VARCHAR(10) NOT NULL DEFAULT '',
+  BitWiseID BIGINT NOT NULL DEFAULT 0,
+  EmailAddress VARCHAR(100) NULL
+);
+
+CREATE TABLE IF NOT EXISTS ErrorLog (
+  ErrorLogID INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  Message TEXT NULL,
+  Details TEXT NULL,
+  Logged TIMESTAMP NOT NULL DEFAULT CURRENT_TIMESTAMP
+);
+
+DELIMITER //
+
+CREATE OR REPLACE PROCEDURE ky_NETSPRemoveBlockers()
+BEGIN
+END //
+
+CREATE OR REPLACE PROCEDURE ky_NETGetCK()
+BEGIN
+  SELECT CK FROM Settings LIMIT 1;
+END //
+
+CREATE OR REPLACE PROCEDURE ky_NETGetHandlerLogon(IN pHandler VARCHAR(10))
+BEGIN
+  SELECT Password, Active, Supervisor, BitWiseID FROM Handlers WHERE HandlerCode = pHandler;
+END //
+
+CREATE OR REPLACE PROCEDURE ky_NETSPGetHandlerFromEmailAddress(IN pEmail VARCHAR(100))
+BEGIN
+  SELECT HandlerCode FROM Handlers WHERE EmailAddress = pEmail;
+END //
+
+CREATE OR REPLACE PROCEDURE spInsertErrorLog(IN pMessage TEXT, IN pDetails TEXT)
+BEGIN
+  INSERT INTO ErrorLog (Message, Details) VALUES (pMessage, pDetails);
+END //
+
+DELIMITER ;
