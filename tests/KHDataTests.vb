@@ -3,7 +3,6 @@
 Public Class KHDataTests
     Implements IDisposable
 
-    Private Const CK As String = "TestCK"
     Private ReadOnly moData As KHData
 
     ' Every test starts with one CK row, made through KHData.

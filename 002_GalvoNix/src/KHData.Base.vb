@@ -12,6 +12,44 @@ Partial Public Class KHData
         moIsolationLevel = IsolationLevel.ReadCommitted
     End Sub
 
+    ''' <summary>
+    ''' The address that an Evlavel 365 program names as signed in; EvlavelConnection looks up
+    ''' its handler.
+    ''' </summary>
+    Public Shared Property AzureEmailAddress As String
+        Get
+            Return msAzureEmailAddress
+        End Get
+        Set(value As String)
+            msAzureEmailAddress = value
+        End Set
+    End Property
+
+    Public Shared ReadOnly Property AzureHandlerCode As String
+        Get
+            Return msAzureHandler
+        End Get
+    End Property
+
+    Public Function EvlavelServer() As String
+        Return moConnectionInfo.Server
+    End Function
+
+    Public Function GalvoNixbase() As String
+        Return moConnectionInfo.Database
+    End Function
+
+    ''' <summary>
+    ''' The value stored under sKey in a "key=value;..." string; "" when there is none.
+    ''' </summary>
+    Public Shared Function GetDataValue(ByVal sKey As String, ByVal sData As String) As String
+        For Each sPair As String In If(sData, "").Split(";"c)
+            Dim nEquals As Integer = sPair.IndexOf("="c)
+            If nEquals > 0 AndAlso sPair.Substring(0, nEquals).Trim() = sKey Then Return sPair.Substring(nEquals + 1).Trim()
+        Next
+        Return ""
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         CloseConnection()
     End Sub
