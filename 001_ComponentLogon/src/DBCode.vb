@@ -12,7 +12,8 @@ Public Class DBCode
     ''' </summary>
     Public Shared Sub OpenDBConnection(ByVal sApplicationName As String, ByRef oApp As KHData, ByVal bLauncher As Boolean)
         Dim oKey As RegistryKey = LogonHandler.GetAppRegistryKey(sApplicationName)
-        If bLauncher AndAlso oKey.OpenSubKey("CURRENTLYRUNNING") IsNot Nothing Then oKey = oKey.OpenSubKey("CURRENTLYRUNNING")
+        Dim oRunning As RegistryKey = If(bLauncher, oKey.OpenSubKey("CURRENTLYRUNNING"), Nothing)
+        If oRunning IsNot Nothing Then oKey = oRunning
 
         Dim oInfo As New ConnectionInfo()
         oInfo.Server = CStr(oKey.GetValue("Server", ""))
