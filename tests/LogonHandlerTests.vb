@@ -1,7 +1,3 @@
-Imports System.Security.Cryptography
-Imports System.Security.Principal
-Imports System.Text
-
 Public Class LogonHandlerTests
     Implements IDisposable
 
