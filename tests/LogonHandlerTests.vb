@@ -98,6 +98,25 @@ Public Class LogonHandlerTests
         WriteSettings(Key(App), "1")
         Assert.False(Logon(App))
         Assert.Equal("nothing", LogonHandler.Database)
+
+        ' An application name that the registry cannot hold as a key.
+        Assert.False(Logon(New String("x"c, 300)))
+    End Sub
+
+    <Fact>
+    Public Sub CloudLogonIsRefusedWithoutTheHandlersRow()
+        WriteSettings(Key(App), sDBType:="DTValue=AzureSQL")
+        WriteHandler(Key(App & "\127.0.0.1\evlavel"), "NONE")
+        Assert.False(Logon(App))
+
+        WriteHandler(Key(App & "\127.0.0.1\evlavel"), Handler)
+        moData.ExecuteStatement("RENAME TABLE Handlers TO HandlersAway")
+        Try
+            Assert.False(Logon(App))
+        Finally
+            moData.ExecuteStatement("RENAME TABLE HandlersAway TO Handlers")
+        End Try
+        Assert.True(Logon(App))
     End Sub
 
     <Fact>

@@ -8,10 +8,12 @@ Public Class DBCode
     ''' <summary>
     ''' Reads Server, Port, Database, DBType, Username and Password from the application's key,
     ''' or from its CURRENTLYRUNNING subkey for a program started by the launcher, and hands back
-    ''' a KHData on them. ConnectionInfo is set only when that KHData connects.
+    ''' a KHData on them, or leaves oApp Nothing when the key cannot be opened. ConnectionInfo is set
+    ''' only when that KHData connects.
     ''' </summary>
     Public Shared Sub OpenDBConnection(ByVal sApplicationName As String, ByRef oApp As KHData, ByVal bLauncher As Boolean)
         Dim oKey As RegistryKey = LogonHandler.GetAppRegistryKey(sApplicationName)
+        If oKey Is Nothing Then ConnectionInfo = Nothing : Return
         Dim oRunning As RegistryKey = If(bLauncher, oKey.OpenSubKey("CURRENTLYRUNNING"), Nothing)
         If oRunning IsNot Nothing Then oKey = oRunning
 

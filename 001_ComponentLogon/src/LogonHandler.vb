@@ -198,7 +198,7 @@ Public Class LogonHandler
                 sHandler = CStr(oKHEnv.GetValue("KHDesktopHandler", ""))
             End If
 
-            If sHandler = "" Then
+            If oKHEnvConsoleDatabase IsNot Nothing AndAlso sHandler = "" Then
                 sHandler = CStr(oKHEnvConsoleDatabase.GetValue("KHDesktopHandler", ""))
                 If sHandler = "" Then
                     sHandler = CStr(oKHEnvConsole.GetValue("KHDesktopHandler", ""))
@@ -241,7 +241,7 @@ Public Class LogonHandler
         End If
         '------------------------------------------------------------------------------------------------------
 
-        If sHandler = "" Then
+        If sHandler = "" OrElse CK = "" Then
             LogonToEvlavel = False
             If Not IsNothing(oDataSet) Then
                 Try : oDataSet.Dispose() : Catch : End Try
@@ -283,6 +283,8 @@ Public Class LogonHandler
                     sPassword = ""
                     sActive = ""
                     nPrivileges = 0
+                    LogonToEvlavel = False
+                    Exit Function
                 Else
                     sPassword = CStr(oDataSet.Tables(0).Rows.Item(0).Item("Password"))
                     sActive = CStr(oDataSet.Tables(0).Rows.Item(0).Item("Active"))
@@ -290,6 +292,8 @@ Public Class LogonHandler
                     nPrivileges = CLng(oDataSet.Tables(0).Rows.Item(0).Item("BitWiseID"))
                 End If
             Catch ex As Exception
+                LogonToEvlavel = False
+                Exit Function
             Finally
                 If Not oDataSet Is Nothing Then
                     Try : oDataSet.Dispose() : Catch : End Try
@@ -397,6 +401,8 @@ Public Class LogonHandler
                 Return Nothing
             End Try
         End If
+        oKHEnv.Close()
+        oEvlavel.Close()
         If oKHApp Is Nothing Then
             Return Nothing
         Else
