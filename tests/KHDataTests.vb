@@ -5,6 +5,11 @@ Public Class KHDataTests
 
     Private ReadOnly moData As KHData
 
+    ' Returns the CK rows, then fails the first time a session calls it, as a read that drops would.
+    Private Const FailsOnce As String = "CREATE OR REPLACE PROCEDURE ky_TestFailsOnce() BEGIN SELECT CK FROM Settings; " &
+        "CREATE TEMPORARY TABLE IF NOT EXISTS Tries (Try INT); INSERT INTO Tries VALUES (1); " &
+        "IF (SELECT COUNT(*) FROM Tries) = 1 THEN SIGNAL SQLSTATE '45000' SET MESSAGE_TEXT = 'Failed once'; END IF; END"
+
     ' Every test starts with one CK row, made through KHData.
     Public Sub New()
         moData = New KHData(Database.Info())
@@ -14,6 +19,7 @@ Public Class KHDataTests
     Public Sub Dispose() Implements IDisposable.Dispose
         Using oData As New KHData(Database.Info())
             oData.ExecuteStatement("DELETE FROM Settings")
+            oData.ExecuteStatement("DROP PROCEDURE IF EXISTS ky_TestFailsOnce")
         End Using
         moData.Dispose()
     End Sub
@@ -53,6 +59,9 @@ Public Class KHDataTests
     Public Sub StatementRows()
         Assert.Equal(CK, FirstCK(moData.FillDataSetFromStatementWithoutTransaction("SELECT CK FROM Settings").Tables(0)))
         Assert.Equal(CK, FirstCK(moData.FillDataSetFromStatementWithTransaction("SELECT CK FROM Settings").Tables(0)))
+
+        moData.ExecuteStatement(FailsOnce)
+        Assert.Equal(1, moData.FillDataSetFromStatementWithoutTransaction("CALL ky_TestFailsOnce()").Tables(0).Rows.Count)
     End Sub
 
     <Fact>

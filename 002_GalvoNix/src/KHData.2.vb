@@ -80,7 +80,15 @@ Partial Public Class KHData
         ' This open sits outside the guarded block below, so a failure to open goes straight to
         ' the caller with no retry.
         If oDBConn.State <> ConnectionState.Open Then
-            oDBConn.Open()
+            Try
+                oDBConn.Open()
+            Catch
+                ' A failed open releases the caller's parameters too.
+                oDBCmmd.Parameters.Clear()
+                oDBCmmd.Dispose()
+                adapter.Dispose()
+                Throw
+            End Try
         End If
         Try
             Try
@@ -104,6 +112,7 @@ Partial Public Class KHData
                             Catch
 
                             End Try
+                            datTable.Clear()
                             .Fill(datTable)
                         End Try
                     Catch ex As Exception
@@ -276,7 +285,15 @@ Partial Public Class KHData
             End Try
             ' As on the first attempt, a failure to open here is not caught by the handlers below.
             If oDBConn.State <> ConnectionState.Open Then
-                oDBConn.Open()
+                Try
+                    oDBConn.Open()
+                Catch
+                    ' A failed open releases the caller's parameters too.
+                    oDBCmmd.Parameters.Clear()
+                    oDBCmmd.Dispose()
+                    adapter.Dispose()
+                    Throw
+                End Try
             End If
             Try
                 With adapter
@@ -293,6 +310,7 @@ Partial Public Class KHData
                             Catch
 
                             End Try
+                            datTable.Clear()
                             .Fill(datTable)
                         End Try
                     Catch ex2 As Exception

@@ -82,7 +82,15 @@ Partial Public Class KHData
         ' The connection is opened only when needed, because calling Open on an already open
         ' connection throws.
         If con.State <> ConnectionState.Open Then
-            con.Open()
+            Try
+                con.Open()
+            Catch
+                ' A failed open releases the caller's parameters too.
+                com.Parameters.Clear()
+                com.Dispose()
+                da.Dispose()
+                Throw
+            End Try
         End If
 
         ' Any exception from the first attempt lands in the Catch below, including the rethrow
@@ -267,7 +275,15 @@ Partial Public Class KHData
                 End Try
 
                 If con.State <> ConnectionState.Open Then
-                    con.Open()
+                    Try
+                        con.Open()
+                    Catch
+                        ' A failed open releases the caller's parameters too.
+                        com.Parameters.Clear()
+                        com.Dispose()
+                        da.Dispose()
+                        Throw
+                    End Try
                 End If
 
                 ' This is the only retry. A failure here is rethrown to the caller without another
@@ -442,7 +458,8 @@ Partial Public Class KHData
                 Catch
                 End Try
                 ' An exception from this second Fill goes to the outer Catch, where it is logged,
-                ' recorded and rethrown.
+                ' recorded and rethrown. Rows from the failed first Fill are cleared first.
+                ds.Clear()
                 da.Fill(ds)
             End Try
         Catch ex As Exception

@@ -80,8 +80,8 @@ Partial Public Class KHData
                     Try : oCN.Open() : Catch : End Try
                     DebugProc(oCommand)
                     ' The retry fills the same DataSet and stays inside the same transaction.
-                    ' Rows from a partial first attempt remain. With AddWithKey, rows whose
-                    ' source key matches are updated rather than appended again.
+                    ' Rows from a partial first attempt are cleared first.
+                    oDataSet.Clear()
                     oDataAdapter.Fill(oDataSet)
                     _trans.Commit()
 
@@ -89,7 +89,7 @@ Partial Public Class KHData
             Catch ex As Exception
                 ' Reached when the retry also fails. Rollback ends the transaction before the
                 ' resources are released and the error is rethrown.
-                _trans.Rollback()
+                Try : _trans.Rollback() : Catch : End Try
 
                 SetKHError(KHErrorCodes.CommandFailure, ex.ToString & vbCrLf & ex.Message)
                 Try : LogError(ex, sSQL) : Catch : End Try
@@ -175,6 +175,7 @@ Partial Public Class KHData
                 ' Same recovery step as the transactional path. A failure to open is ignored
                 ' and the second fill reports the real error.
                 Try : oCN.Open() : Catch : End Try
+                oDataSet.Clear()
                 oDataAdapter.Fill(oDataSet)
             End Try
         Catch ex As Exception
@@ -261,7 +262,17 @@ Partial Public Class KHData
             Throw ex
         End Try
 
-        If oConnection.State <> ConnectionState.Open Then oConnection.Open()
+        If oConnection.State <> ConnectionState.Open Then
+            Try
+                oConnection.Open()
+            Catch
+                ' A failed open releases the caller's parameters too.
+                oCommand.Parameters.Clear()
+                oCommand.Dispose()
+                oDataAdapter.Dispose()
+                Throw
+            End Try
+        End If
 
         Try
             oDataAdapter.SelectCommand.CommandTimeout = 120
@@ -275,6 +286,7 @@ Partial Public Class KHData
                 ' If the caller's connection was dropped, it is reopened once. An open that
                 ' fails is ignored.
                 Try : oConnection.Open() : Catch : End Try
+                oDataSet.Clear()
                 oDataAdapter.Fill(oDataSet)
             End Try
         Catch ex As Exception
@@ -371,7 +383,17 @@ Partial Public Class KHData
             Throw ex
         End Try
 
-        If oCN.State <> ConnectionState.Open Then oCN.Open()
+        If oCN.State <> ConnectionState.Open Then
+            Try
+                oCN.Open()
+            Catch
+                ' A failed open releases the caller's parameters too.
+                oCommand.Parameters.Clear()
+                oCommand.Dispose()
+                oDataAdapter.Dispose()
+                Throw
+            End Try
+        End If
 
         Try
             oDataAdapter.SelectCommand.CommandTimeout = 120
@@ -385,6 +407,7 @@ Partial Public Class KHData
                 ' A second attempt after a failed fill. The parameters added above are still
                 ' attached and are sent again.
                 Try : oCN.Open() : Catch : End Try
+                oDataSet.Clear()
                 oDataAdapter.Fill(oDataSet)
             End Try
         Catch ex As Exception

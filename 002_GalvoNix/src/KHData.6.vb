@@ -105,7 +105,15 @@ Partial Public Class KHData : Implements IDisposable
         ' it, so the connection stays open afterwards and bKeepConnectionOpen decides what happens
         ' to it in Finally.
         If oConnection.State <> ConnectionState.Open Then
-            oConnection.Open()
+            Try
+                oConnection.Open()
+            Catch
+                ' A failed open releases the caller's parameters too.
+                oCommand.Parameters.Clear()
+                oCommand.Dispose()
+                oda.Dispose()
+                Throw
+            End Try
         End If
 
         Try
@@ -131,6 +139,7 @@ Partial Public Class KHData : Implements IDisposable
                 Catch
                 End Try
 
+                oDataSet.Clear()
                 oda.Fill(oDataSet)
             End Try
 

@@ -140,6 +140,9 @@ Partial Public Class KHData
             End Try
             Throw ex1
          End Try
+         If oConn.State <> ConnectionState.Open Then
+            oConn.Open()
+         End If
          ' This second attempt has no outer handler. Its failure reaches the caller after the
          ' same rollback, logging and disposal.
          Using oTrans As OleDbTransaction = oConn.BeginTransaction(moIsolationLevel)

@@ -287,6 +287,7 @@ Partial Public Class KHData
             End If
             oCmd.ExecuteNonQuery()
         Catch exc As Exception
+            oCmd.Dispose()
             Try
                 CloseConnection()
             Catch
@@ -295,6 +296,9 @@ Partial Public Class KHData
             oDbCon = EvlavelConnection()
             If oDbCon Is Nothing Then
                 Return False
+            End If
+            If oDbCon.State <> Data.ConnectionState.Open Then
+                oDbCon.Open()
             End If
             Call SetKHError(CommandFailure, "Failed to create command object")
             Try
