@@ -39,6 +39,19 @@ Public Class KHDataTests
         Dim oSecond As Object = moData.EvlavelConnection()
         Assert.NotNull(oSecond)
         Assert.NotSame(oFirst, oSecond)
+
+        ' A failed handler lookup still leaves an open connection, set up at once.
+        KHData.AzureEmailAddress = "nobody@example.com"
+        moData.ExecuteStatement("RENAME TABLE Handlers TO HandlersAway")
+        Try
+            moData.CloseConnection()
+            Dim oWatch As Stopwatch = Stopwatch.StartNew()
+            Assert.Equal(ConnectionState.Open, moData.EvlavelConnection().State)
+            Assert.True(oWatch.Elapsed.TotalSeconds < 10)
+        Finally
+            KHData.AzureEmailAddress = Nothing
+            moData.ExecuteStatement("RENAME TABLE HandlersAway TO Handlers")
+        End Try
     End Sub
 
     <Fact>

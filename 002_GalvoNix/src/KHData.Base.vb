@@ -68,6 +68,9 @@ Partial Public Class KHData
     ''' Writes a failure to the database's error log.
     ''' </summary>
     Private Sub LogError(ByVal oException As Exception, ByVal sText As String)
+        ' While EvlavelConnection sets up a connection, moConn is not yet assigned and logging
+        ' would set up another one; such a failure is not logged.
+        If moConn Is Nothing Then Return
         Dim oMessage As New OleDb.OleDbParameter("message", OleDb.OleDbType.VarChar, 4000)
         oMessage.Value = oException.Message
         Dim oText As New OleDb.OleDbParameter("text", OleDb.OleDbType.VarChar, 4000)

@@ -199,6 +199,12 @@ Partial Public Class KHData
                     ' later.
                     oUserHandler = FillDataSetWithoutTransaction(oCon, "[dbo].[ky_NETSPGetHandlerFromEmailAddress]", aParams)
                 Catch
+                    ' The failed lookup has disposed oCon. It is opened again, so that the caller
+                    ' does not get a closed connection that sets up another one and looks up again.
+                    If oCon.State <> Data.ConnectionState.Open Then
+                        oCon.ConnectionString = msConnectionString
+                        oCon.Open()
+                    End If
                 End Try
                 If oUserHandler IsNot Nothing Then
                     If oUserHandler.Tables IsNot Nothing AndAlso oUserHandler.Tables.Count > 0 _
