@@ -80,15 +80,7 @@ Partial Public Class KHData
         ' This open sits outside the guarded block below, so a failure to open goes straight to
         ' the caller with no retry.
         If oDBConn.State <> ConnectionState.Open Then
-            Try
-                oDBConn.Open()
-            Catch
-                ' A failed open releases the caller's parameters too.
-                oDBCmmd.Parameters.Clear()
-                oDBCmmd.Dispose()
-                adapter.Dispose()
-                Throw
-            End Try
+            OpenReleasingParameters(oDBConn, oDBCmmd, adapter)
         End If
         Try
             Try
@@ -285,15 +277,7 @@ Partial Public Class KHData
             End Try
             ' As on the first attempt, a failure to open here is not caught by the handlers below.
             If oDBConn.State <> ConnectionState.Open Then
-                Try
-                    oDBConn.Open()
-                Catch
-                    ' A failed open releases the caller's parameters too.
-                    oDBCmmd.Parameters.Clear()
-                    oDBCmmd.Dispose()
-                    adapter.Dispose()
-                    Throw
-                End Try
+                OpenReleasingParameters(oDBConn, oDBCmmd, adapter)
             End If
             Try
                 With adapter

@@ -82,15 +82,7 @@ Partial Public Class KHData
         ' The connection is opened only when needed, because calling Open on an already open
         ' connection throws.
         If con.State <> ConnectionState.Open Then
-            Try
-                con.Open()
-            Catch
-                ' A failed open releases the caller's parameters too.
-                com.Parameters.Clear()
-                com.Dispose()
-                da.Dispose()
-                Throw
-            End Try
+            OpenReleasingParameters(con, com, da)
         End If
 
         ' Any exception from the first attempt lands in the Catch below, including the rethrow
@@ -275,15 +267,7 @@ Partial Public Class KHData
                 End Try
 
                 If con.State <> ConnectionState.Open Then
-                    Try
-                        con.Open()
-                    Catch
-                        ' A failed open releases the caller's parameters too.
-                        com.Parameters.Clear()
-                        com.Dispose()
-                        da.Dispose()
-                        Throw
-                    End Try
+                    OpenReleasingParameters(con, com, da)
                 End If
 
                 ' This is the only retry. A failure here is rethrown to the caller without another

@@ -262,17 +262,7 @@ Partial Public Class KHData
             Throw ex
         End Try
 
-        If oConnection.State <> ConnectionState.Open Then
-            Try
-                oConnection.Open()
-            Catch
-                ' A failed open releases the caller's parameters too.
-                oCommand.Parameters.Clear()
-                oCommand.Dispose()
-                oDataAdapter.Dispose()
-                Throw
-            End Try
-        End If
+        If oConnection.State <> ConnectionState.Open Then OpenReleasingParameters(oConnection, oCommand, oDataAdapter)
 
         Try
             oDataAdapter.SelectCommand.CommandTimeout = 120
@@ -383,17 +373,7 @@ Partial Public Class KHData
             Throw ex
         End Try
 
-        If oCN.State <> ConnectionState.Open Then
-            Try
-                oCN.Open()
-            Catch
-                ' A failed open releases the caller's parameters too.
-                oCommand.Parameters.Clear()
-                oCommand.Dispose()
-                oDataAdapter.Dispose()
-                Throw
-            End Try
-        End If
+        If oCN.State <> ConnectionState.Open Then OpenReleasingParameters(oCN, oCommand, oDataAdapter)
 
         Try
             oDataAdapter.SelectCommand.CommandTimeout = 120

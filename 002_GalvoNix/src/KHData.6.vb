@@ -105,15 +105,7 @@ Partial Public Class KHData : Implements IDisposable
         ' it, so the connection stays open afterwards and bKeepConnectionOpen decides what happens
         ' to it in Finally.
         If oConnection.State <> ConnectionState.Open Then
-            Try
-                oConnection.Open()
-            Catch
-                ' A failed open releases the caller's parameters too.
-                oCommand.Parameters.Clear()
-                oCommand.Dispose()
-                oda.Dispose()
-                Throw
-            End Try
+            OpenReleasingParameters(oConnection, oCommand, oda)
         End If
 
         Try

@@ -79,6 +79,22 @@ Partial Public Class KHData
     End Sub
 
     ''' <summary>
+    ''' Opens the connection of a command that holds the caller's parameters. If the open fails,
+    ''' the parameters are released, so that the caller can pass them again, and the command and
+    ''' adapter are disposed before the error is rethrown.
+    ''' </summary>
+    Private Sub OpenReleasingParameters(ByVal oConnection As OleDb.OleDbConnection, ByVal oCommand As OleDb.OleDbCommand, ByVal oAdapter As OleDb.OleDbDataAdapter)
+        Try
+            oConnection.Open()
+        Catch
+            oCommand.Parameters.Clear()
+            oCommand.Dispose()
+            oAdapter.Dispose()
+            Throw
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' The parameters' names and values as text, for the error log.
     ''' </summary>
     Private Function ListParameters(ByVal parameters() As OleDb.OleDbParameter) As String
