@@ -1,7 +1,6 @@
 #Region "Option Statements"
 Option Strict On
 Option Explicit On
-Imports System.Data.SqlClient
 Imports System.Data.Common
 Imports System.Data.OleDb
 #End Region

@@ -6,12 +6,6 @@ Imports System.Reflection
 Partial Public Class KHData
     Implements IDisposable
 
-    '=========================================================================
-    '  Module    : KHData.vb
-    '=========================================================================
-
-    ' Private Variables
-
     ''' <summary>
     ''' Runs sSQL as a text command inside a transaction opened at moIsolationLevel and returns
     ''' the filled DataSet. Returns Nothing, without setting an error code, when
