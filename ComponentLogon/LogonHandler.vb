@@ -253,7 +253,7 @@ Public Class LogonHandler
             oApp = Nothing
         ElseIf DBCode.ConnectionInfo Is Nothing Then
             ' not found console
-            If Not IsNothing(oApp) AndAlso Not IsNothing(oApp) Then
+            If Not IsNothing(oApp) Then
                 Try : oApp.Dispose() : Catch : End Try
                 oApp = Nothing
             End If
@@ -353,7 +353,7 @@ Public Class LogonHandler
     ''' as necessary.
     ''' </remarks>
     Friend Shared Function GetAppRegistryKey(sApplicationName As String) As Microsoft.Win32.RegistryKey
-        Dim oEvlavel As Microsoft.Win32.RegistryKey = Nothing
+        Dim oSoftware As Microsoft.Win32.RegistryKey = Nothing
 
         'UAC can cause an exception attempting to access the KH key in softwares registry. If this happens the key either:
         'does not exist, or user doesn't have permission to access the key. If exception is caught check if it ‘KHEnv’&’KHEnvConsole’ keys exist:
@@ -362,47 +362,47 @@ Public Class LogonHandler
         'The key cannot be accessed by the non-existent subkey method like above. Instead, an attempt to open/create the key needs to be tried.
 
         Try
-            oEvlavel = Registry.CurrentUser.OpenSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oSoftware = Registry.CurrentUser.OpenSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
+        Catch ex As Exception
+        End Try
+        If oSoftware Is Nothing Then
+            Try
+                oSoftware = Registry.CurrentUser.CreateSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
+            Catch ex As Exception
+                Return Nothing
+            End Try
+        End If
+        If oSoftware Is Nothing Then Return Nothing
+
+        Dim oEvlavel As Microsoft.Win32.RegistryKey = Nothing
+        Try
+            oEvlavel = oSoftware.OpenSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
         If oEvlavel Is Nothing Then
             Try
-                oEvlavel = Registry.CurrentUser.CreateSubKey("Software", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oEvlavel = oSoftware.CreateSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
                 Return Nothing
             End Try
         End If
         If oEvlavel Is Nothing Then Return Nothing
 
-        Dim oKHEnv As Microsoft.Win32.RegistryKey = Nothing
-        Try
-            oKHEnv = oEvlavel.OpenSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
-        Catch ex As Exception
-        End Try
-        If oKHEnv Is Nothing Then
-            Try
-                oKHEnv = oEvlavel.CreateSubKey("Evlavel", RegistryKeyPermissionCheck.ReadWriteSubTree)
-            Catch ex As Exception
-                Return Nothing
-            End Try
-        End If
-        If oKHEnv Is Nothing Then Return Nothing
-
         ' Now we have the evlavel key, get the '[Application Key] e.g. designer/console...
         Dim oKHApp As Microsoft.Win32.RegistryKey = Nothing
         Try
-            oKHApp = oKHEnv.OpenSubKey(sApplicationName, RegistryKeyPermissionCheck.ReadWriteSubTree)
+            oKHApp = oEvlavel.OpenSubKey(sApplicationName, RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
         If oKHApp Is Nothing Then
             Try
-                oKHApp = oKHEnv.CreateSubKey(sApplicationName, RegistryKeyPermissionCheck.ReadWriteSubTree)
+                oKHApp = oEvlavel.CreateSubKey(sApplicationName, RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
                 Return Nothing
             End Try
         End If
-        oKHEnv.Close()
         oEvlavel.Close()
+        oSoftware.Close()
         If oKHApp Is Nothing Then
             Return Nothing
         Else
@@ -425,7 +425,7 @@ Public Class LogonHandler
     End Function
 
     Private Shared Function CKName() As String
-        CKName = System.Environment.UserDomainName.ToString & "-" & System.Environment.MachineName.ToString
+        CKName = System.Environment.UserDomainName & "-" & System.Environment.MachineName
     End Function
 
 #End Region
